@@ -1,4 +1,4 @@
-<%@ Page Language="VB" MasterPageFile="~/editor/builder/mp_editor.master" AutoEventWireup="false" Inherits="editor_system_license" CodeFile="license.aspx.vb" ValidateRequestMode="Disabled" %>
+<%@ Page Language="VB" MasterPageFile="~/editor/builder/mp_editor.master" AutoEventWireup="false" Inherits="editor_system_license" CodeFile="license.aspx.vb" %>
 
 <asp:Content ID="Content1" ContentPlaceHolderID="cph_01" runat="Server">
 
