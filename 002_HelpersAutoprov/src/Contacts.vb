@@ -231,7 +231,7 @@ Public Class Log
                 ' The new name is the timestamp followed by the original file name, for
                 ' example yyyyMMdd_HHmmss_NinjaAutoprovPolls.log. No folder is given, so it
                 ' resolves against the process's current directory.
-                fiLogFile.MoveTo(String.Format("{0}_{1}", Format(Now, "yyyyMMdd_HHmmss"), fiLogFile.Name))
+                fiLogFile.CopyTo(String.Format("{0}_{1}", Format(Now, "yyyyMMdd_HHmmss"), fiLogFile.Name))
                 fiLogFile.Delete()
             End If
         Catch ex As Exception

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Linq
 Imports System.Web
 Imports Xunit
 
@@ -38,10 +39,13 @@ Public Class LogTests
 
     <Fact>
     Public Sub RotatesAFileOver2MiBBeforeTheNextEntry()
+        Const Archives As String = "*_*_*NinjaAutoprovEditor.log"
+        For Each archive As String In Directory.GetFiles(".", Archives) : File.Delete(archive) : Next
         File.WriteAllBytes(EditorLog, New Byte(2097152) {})
         WebRequest.Begin()
         Log.WriteLog("Save", "disk full")
         HttpContext.Current = Nothing
         Assert.True(New FileInfo(EditorLog).Length < 1000)
+        Assert.Equal(2097153L, New FileInfo(Directory.GetFiles(".", Archives).Single()).Length)
     End Sub
 End Class
