@@ -119,7 +119,6 @@ Public Class Log
         Try
             Dim logFilePath As String = String.Format("C:\NinjaAutoprovAppData\NinjaAutoprovPolls.log", Current.Request.PhysicalApplicationPath)
             DeleteFileIfTooBig(logFilePath, 2097152L)
-            Dim resLen As Integer = 0
             ' Line breaks are stripped from the poll response so it fits on one line. The URI
             ' and the response are each followed by a newline.
             Dim sMsg As String = String.Format("{1}{0}{2}{0}", Environment.NewLine, URI, Replace(respPoll, Environment.NewLine, ""))

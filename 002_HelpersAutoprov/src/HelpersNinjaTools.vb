@@ -20,7 +20,7 @@ Public Class HelpersNinjaTools
     Public Shared Function DecryptString(ByVal EncryptedStr As String, ByVal SaltKey As String) As String
         Dim objNinjaTools As NinjaTools.NinjaComTools
         If HttpContext.Current Is Nothing Then
-            objNinjaTools = CType(New NinjaTools.NinjaComTools, NinjaTools.NinjaComTools)
+            objNinjaTools = New NinjaTools.NinjaComTools
         Else
             objNinjaTools = CType(HttpContext.Current.Application("Application_NinjaToolsHelper"), NinjaTools.NinjaComTools)
         End If
@@ -29,13 +29,11 @@ Public Class HelpersNinjaTools
 
     Public Shared Function GenerateKeyBuffer(ByRef err As String, ByRef paramsWritten As Integer, ByVal TemplateFileName As String, ByVal AllParams As String, Optional salt As String = "") As Byte()
         Dim objNinjaTools As NinjaTools.NinjaComTools
-        Dim tmps As String
         Dim outBuff As Byte()
         ' Needs a web request: with no HttpContext this line throws before the Try is entered.
         objNinjaTools = CType(HttpContext.Current.Application("Application_NinjaToolsHelper"), NinjaTools.NinjaComTools)
         Try
-            tmps = objNinjaTools.CreateBufferBase64(TemplateFileName, AllParams, paramsWritten, salt)
-            outBuff = Convert.FromBase64String(tmps)
+            outBuff = Convert.FromBase64String(objNinjaTools.CreateBufferBase64(TemplateFileName, AllParams, paramsWritten, salt))
         Catch ex As Exception
             err = ex.Message
             outBuff = Nothing
