@@ -1,14 +1,14 @@
 #!/usr/bin/env bash
-# Serves 001_editorsystem/src on fastcgi-mono-server4 behind nginx, at http://127.0.0.1:${PORT:-8080}/license.aspx
+# Serves site/ on fastcgi-mono-server4 behind nginx, at http://127.0.0.1:${PORT:-8080}/editor/system/license.aspx
 set -e
 ROOT=$(cd "$(dirname "$0")" && pwd)
-SITE=$ROOT/001_editorsystem/src
+SITE=$ROOT/site
 RUN=$ROOT/run
 PORT=${PORT:-8080}
 FCGI_PORT=${FCGI_PORT:-$((PORT + 1))}
-dotnet build "$ROOT/002_HelpersAutoprov/src"
+dotnet build "$ROOT/HelpersAutoprov"
 mkdir -p "$SITE/bin" "$RUN/tmp" "$RUN/vbnc" "$RUN/C:/NinjaAutoprovAppData"
-cp "$ROOT"/002_HelpersAutoprov/src/bin/Debug/net48/{HelpersAutoprov,NinjaTools}.dll "$SITE/bin/"
+cp "$ROOT"/HelpersAutoprov/bin/Debug/net48/{HelpersAutoprov,NinjaTools}.dll "$SITE/bin/"
 
 # Mono's ASP.NET compiles VB pages with vbnc, which Debian no longer ships: hand it to Roslyn's vbc.
 SDK=$(dirname "$(readlink -f "$(command -v dotnet)")")/sdk/$(dotnet --version)
@@ -44,5 +44,5 @@ cd "$RUN"
 trap 'kill $(jobs -p) 2>/dev/null' EXIT
 PATH=$RUN/vbnc:$PATH MONO_IOMAP=all fastcgi-mono-server4 /applications=/:"$SITE"/ /socket=tcp:127.0.0.1:$FCGI_PORT &
 nginx -p "$RUN" -e "$RUN/nginx-error.log" -c "$RUN/nginx.conf" &
-echo "Serving http://127.0.0.1:$PORT/license.aspx (Ctrl+C stops)"
+echo "Serving http://127.0.0.1:$PORT/editor/system/license.aspx (Ctrl+C stops)"
 wait
